@@ -42,6 +42,8 @@ Public Class Form1
     Dim hudFont As New Font("Arial", 12)
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        ' Font scaling may have shrunk the designer's size; the play area is 950 x 650.
+        Me.ClientSize = New Size(950, 650)
         CenterToScreen()
         Me.DoubleBuffered = True
         Me.BackColor = Color.Black
