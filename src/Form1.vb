@@ -88,7 +88,7 @@ Public Class Form1
         ' becomes 1 below.
         If Math.Abs(ballSpeedX) < minSpeed Then ballSpeedX += Math.Sign(ballSpeedX)
         If Math.Abs(ballSpeedY) < minSpeed Then
-            ballSpeedY -= Math.Sign(ballSpeedY)
+            ballSpeedY += Math.Sign(ballSpeedY)
             If ballSpeedY = 0 Then ballSpeedY = -1
         End If
         ' Increase ball speed each level
