@@ -341,6 +341,7 @@ Public Class Form1
         score = 0
         level = 1
         lives = 3
+        lastSpeedIncrease = 0
         bricks.Clear()
         brickHealth.Clear()
         powerUps.Clear()
