@@ -11,7 +11,7 @@ Public Class Form1Tests
         SetField("rnd", New FixedRandom())
     End Sub
 
-    ' Always 1: no unbreakable bricks from here on, every broken brick drops a "life", a sideways kick goes left.
+    ' Always 1: no unbreakable bricks after this, each broken brick drops a "life", kicks go left.
     Private Class FixedRandom
         Inherits Random
 
