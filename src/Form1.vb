@@ -91,9 +91,9 @@ Public Class Form1
             ballSpeedY += Math.Sign(ballSpeedY)
             If ballSpeedY = 0 Then ballSpeedY = -1
         End If
-        ' Increase ball speed each level
-        ballSpeedX += 1
-        ballSpeedY -= 1
+        ' Increase ball speed each level: every caller resets it to 4 and -4 first, so level n adds n.
+        ballSpeedX += lvl
+        ballSpeedY -= lvl
     End Sub
 
     ''' <summary>

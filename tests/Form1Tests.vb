@@ -298,10 +298,10 @@ Public Class Form1Tests
         Assert.Equal(2, Field("level"))
         Assert.Equal(Enumerable.Repeat(2, 50), health)
         Assert.Equal(Paddle().Y - 20, Ball().Y)
-        Assert.Equal(New Point(6, -6), Speed())
+        Assert.Equal(New Point(7, -7), Speed())
         SetField("ballSpeedY", 0)
         game.LoadLevel(2)
-        Assert.Equal(-2, Speed().Y)
+        Assert.Equal(-3, Speed().Y)
     End Sub
 
     <Fact>
