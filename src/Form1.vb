@@ -152,10 +152,10 @@ Public Class Form1
 
         ' Increase ball speed with score
         If score >= lastSpeedIncrease + 100 Then
-            ' At 10 points a brick, this runs every 10 bricks. CInt rounds, so a speed of 6 gives
-            ' 6.3, which rounds back to 6.
-            ballSpeedX = CInt(ballSpeedX * 1.05)
-            ballSpeedY = CInt(ballSpeedY * 1.05)
+            ' At 10 points a brick, this runs every 10 bricks. Each size is rounded up, so a speed of
+            ' 6 gives 6.3, which becomes 7.
+            ballSpeedX = CInt(Math.Sign(ballSpeedX) * Math.Ceiling(Math.Abs(ballSpeedX) * 1.05))
+            ballSpeedY = CInt(Math.Sign(ballSpeedY) * Math.Ceiling(Math.Abs(ballSpeedY) * 1.05))
             lastSpeedIncrease += 100
         End If
 
