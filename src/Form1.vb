@@ -40,6 +40,8 @@ Public Class Form1
     ' Ball speed increase threshold
     Dim lastSpeedIncrease As Integer = 0
     Dim hudFont As New Font("Arial", 12)
+    Dim startFont As New Font("Arial", 22, FontStyle.Bold)
+    Dim pauseFont As New Font("Arial", 24, FontStyle.Bold)
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Font scaling may have shrunk the designer's size; the play area is 950 x 650.
@@ -295,11 +297,11 @@ Public Class Form1
         g.DrawString("Level: " & level, hudFont, Brushes.White, 220, 10)
         ' Draw "Press SPACE to Start"
         If Not gameStarted Then
-            g.DrawString("Press SPACE to Start", New Font("Arial", 22, FontStyle.Bold), Brushes.White, CSng(Me.Width / 2 - 150), CSng(Me.Height / 2))
+            g.DrawString("Press SPACE to Start", startFont, Brushes.White, CSng(Me.Width / 2 - 150), CSng(Me.Height / 2))
         End If
         ' Draw "PAUSED" if paused
         If gamePaused Then
-            g.DrawString("PAUSED", New Font("Arial", 24, FontStyle.Bold), Brushes.Yellow, CSng(Me.Width / 2 - 80), CSng(Me.Height / 2))
+            g.DrawString("PAUSED", pauseFont, Brushes.Yellow, CSng(Me.Width / 2 - 80), CSng(Me.Height / 2))
         End If
         ' Draw power-ups
         For i = 0 To powerUps.Count - 1
