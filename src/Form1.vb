@@ -326,6 +326,7 @@ Public Class Form1
                 gamePaused = Not gamePaused
                 If gamePaused Then
                     GameTimer.Stop()
+                    Me.Invalidate()
                 Else
                     GameTimer.Start()
                 End If

@@ -124,9 +124,14 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub SpaceStartsThenPausesAndResumes()
+        Dim painted = False
         Press(Keys.Space)
         Assert.True(TimerOn())
+        game.Update()
+        AddHandler game.Paint, Sub() painted = True
         Press(Keys.Space)
+        game.Update()
+        Assert.True(painted)
         Assert.False(TimerOn())
         Assert.Contains(Color.Yellow.ToArgb(), Pixels(New Rectangle(400, 340, 150, 30)))
         Press(Keys.Space)
