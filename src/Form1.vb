@@ -230,16 +230,16 @@ Public Class Form1
         Next
 
         ' Check if all destructible bricks are cleared
-        Dim allCleared As Boolean = False
-        ' The flag is set when any breakable brick remains. The level advances only when none
-        ' does, so unbreakable bricks never block a level, and an empty list also advances it.
+        Dim breakableLeft As Boolean = False
+        ' The level advances only when no breakable brick remains, so unbreakable bricks never
+        ' block a level, and an empty list also advances it.
         For Each h In brickHealth
             If h <> 999 Then
-                allCleared = True
+                breakableLeft = True
                 Exit For
             End If
         Next
-        If Not allCleared Then
+        If Not breakableLeft Then
             level += 1
             If level > 10 Then
                 GameTimer.Stop()
